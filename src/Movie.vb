@@ -1,4 +1,5 @@
 Imports System.IO
+Namespace FLVmovie
 ''' <summary>
 ''' Reads big-endian fields from a reader the caller positions and closes.
 ''' </summary>
@@ -80,3 +81,4 @@ Public Class Movie
         bw.Write(BigEndian8)
     End Sub
 End Class
+End Namespace
