@@ -15,7 +15,7 @@ Module Main
             While Not strmReader.EndOfStream
                 Dim Idx As Integer = -1
                 Dim Filename As String
-                Dim Infile As String = strmReader.ReadLine
+                Dim Outfile As String = strmReader.ReadLine
                 Do
                     Idx += 1
                     ' At the end of the file ReadLine gives Nothing, so Len is 0 and the group
@@ -25,17 +25,17 @@ Module Main
                     strFiles(Idx) = Filename
                 Loop While Len(Filename) <> 0
                 System.Console.WriteLine()
-                System.Console.WriteLine("Creating joined movie: " & Infile)
+                System.Console.WriteLine("Creating joined movie: " & Outfile)
                 ' Idx also counts the empty terminator, so Idx > 1 means at least two inputs, and
                 ' Idx 0 means an empty group for which nothing is written.
                 If Idx > 1 Then
                     ' more than one file to concatenate
                     ReDim Preserve strFiles(Idx - 1)
-                    RunJoin(Infile, strFiles)
+                    RunJoin(Outfile, strFiles)
 
                 ElseIf Len(strFiles(0)) > 0 Then
                     'only one file, just make a "copy"
-                    My.Computer.FileSystem.CopyFile(strFiles(0), Infile, True)
+                    My.Computer.FileSystem.CopyFile(strFiles(0), Outfile, True)
                 End If
             End While
         Catch ex As Exception
