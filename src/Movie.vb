@@ -37,9 +37,9 @@ Public Class Movie
     ''' timestamp, and returns the new timestamp.
     ''' </summary>
     Public Function ReadTag(ByVal offset As UInt32, ByVal bw As BinaryWriter) As UInt32
-        Dim ts, ts2, t1, ltsize, streamId As UInt32
+        Dim ts, ts2, tagType, ltsize, streamId As UInt32
         Dim data() As Byte
-        t1 = rbyte()
+        tagType = rbyte()
         ltsize = ReadBUInt24()
         ts = ReadBUInt24()
         ' The extra byte holds bits 24 to 31 of the timestamp, above the 24-bit field.
@@ -51,7 +51,7 @@ Public Class Movie
         'adjust the timestamp and write out the data
         ts2 += offset
 
-        Write8(bw, t1)
+        Write8(bw, tagType)
         Write24(bw, ltsize)
         ' Write24 keeps only the low 24 bits, and the high byte is written next, in the same order
         ' it was read.
