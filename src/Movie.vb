@@ -77,8 +77,7 @@ Public Class Movie
         bw.Write(BigEndian, 0, 4)
     End Sub
     Public Sub Write8(ByVal bw As BinaryWriter, ByVal data As UInt32)
-        Dim BigEndian8 As Byte = CByte(data)
-        bw.Write(BigEndian8)
+        bw.Write(CByte(data))
     End Sub
 End Class
 End Namespace
